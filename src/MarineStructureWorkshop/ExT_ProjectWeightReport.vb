@@ -802,7 +802,7 @@ Namespace MarineStructureWorkshop
           For Each MyMass As VolumeMassProperties In VolumesInThisLayer
             TotalVolumesG = TotalVolumesG + MyMass.Centroid * MyMass.Volume
           Next
-          RhinoApp.WriteLine("{0}: {1} solid objects", CurrentLayerInfos.CleanShortName, VolumesInThisLayer.Count)
+          RhinoApp.WriteLine("{0}: {1} solid objects", CurrentLayerInfos.ShortName, VolumesInThisLayer.Count)
           TotalVolumesG = TotalVolumesG / TotalVolume
         End If
         ' The layer's vertical offset moves only Z of the centre. The inertia loop adds the same
@@ -841,7 +841,7 @@ Namespace MarineStructureWorkshop
           For Each MyMass As AreaMassProperties In SurfacesInThisLayer
             TotalSurfaceG = TotalSurfaceG + MyMass.Centroid * MyMass.Area
           Next
-          RhinoApp.WriteLine("{0}: {1} surfaces objects", CurrentLayerInfos.CleanShortName, SurfacesInThisLayer.Count)
+          RhinoApp.WriteLine("{0}: {1} surfaces objects", CurrentLayerInfos.ShortName, SurfacesInThisLayer.Count)
           TotalSurfaceG = TotalSurfaceG / TotalSurfaces
         End If
         TotalSurfaceG.Z = TotalSurfaceG.Z + CurrentLayerInfos.VerticalOffset
@@ -876,7 +876,7 @@ Namespace MarineStructureWorkshop
           Next
           TotalCurveG = TotalCurveG / TotalLength
         End If
-        RhinoApp.WriteLine("{0}: {1} curve objects", CurrentLayerInfos.CleanFullName, CurvesInThisLayer.Count)
+        RhinoApp.WriteLine("{0}: {1} curve objects", CurrentLayerInfos.FullName, CurvesInThisLayer.Count)
         TotalCurveG.Z = TotalCurveG.Z + CurrentLayerInfos.VerticalOffset
         Dim GInertia As New Point3d(0, 0, 0)
         For Each MyMass As CurveMassProperties In CurvesInThisLayer
@@ -927,7 +927,7 @@ Namespace MarineStructureWorkshop
                                                                      CurrentBlockGCenterScaled, True, CurrentLayer.Index) Then
           ' Without grouped data, the item name flags the block so the row stays visible in the
           ' report with its counts left at zero.
-          CurrentBlockInstanceIDs = CurrentLayerInfos.CleanShortName & " // MissingData - " & BlockDefsInThisLayer(I1).Name
+          CurrentBlockInstanceIDs = CurrentLayerInfos.ShortName & " // MissingData - " & BlockDefsInThisLayer(I1).Name
         End If
         ' Block rows go to the Points sheet, one per block definition used on the layer, after the
         ' layer's own point row.
@@ -1001,7 +1001,7 @@ Namespace MarineStructureWorkshop
     Private Sub WriteItemToIRow(ByRef Row As IRow, ByVal LInf As GCenterBlockDataClass.LayerInfos, ByVal G As Rhino.Geometry.Point3d, ByVal GInertia As Rhino.Geometry.Point3d, ByVal Quantity As Double, ByVal UnitRatioToMeters As String,
                                 ByVal ContentCellStyle As XSSFCellStyle, ByVal ContentCellStyleBigNumber As XSSFCellStyle, ByVal ContentCellPercentStyle As XSSFCellStyle)
       With Row.CreateCell(0, CellType.String)
-        .SetCellValue(LInf.CleanFullName)
+        .SetCellValue(LInf.FullNameWithStiffenner)
         .CellStyle = ContentCellStyle
       End With
       With Row.CreateCell(1, CellType.Numeric)

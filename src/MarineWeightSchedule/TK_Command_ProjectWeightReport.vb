@@ -388,7 +388,7 @@ Public Class TK_Command_ProjectWeightReport
 
             'View Capture Image to excel Drawing
             Dim bytes() As Byte = ComponentModel.TypeDescriptor.GetConverter(ViewCapture).ConvertTo(ViewCapture, GetType(Byte()))
-            Dim idpic = Workbook.AddPicture(bytes, PictureType.JPEG)
+            Dim idpic = Workbook.AddPicture(bytes, PictureType.PNG)
             Dim helper As ICreationHelper = Workbook.GetCreationHelper
             Dim Draw1 As IDrawing = sheet_Results.CreateDrawingPatriarch()
             Dim Anchor1 As IClientAnchor = helper.CreateClientAnchor
@@ -411,7 +411,7 @@ Public Class TK_Command_ProjectWeightReport
 
             'View Capture Image to excel Drawing
             bytes = ComponentModel.TypeDescriptor.GetConverter(ViewCapture).ConvertTo(ViewCapture, GetType(Byte()))
-            idpic = Workbook.AddPicture(bytes, PictureType.JPEG)
+            idpic = Workbook.AddPicture(bytes, PictureType.PNG)
             helper = Workbook.GetCreationHelper
             Dim Draw2 As IDrawing = sheet_Results.CreateDrawingPatriarch()
             Anchor1 = helper.CreateClientAnchor
@@ -1115,7 +1115,7 @@ Public Class TK_Command_ProjectWeightReport
             IzzMassUnitCell.CellStyle = ContentCellStyle
 
             'Adding Point to BoM
-            BillOfMaterials.AddPoint(BlockName, 1)
+            BillOfMaterials.AddPoint(BlockName, BlockQuantity)
         Next
 
         Return LayerWeightResult

@@ -24,6 +24,10 @@ Public Class GetListUnderTest
     Public Function Run(mode As RunMode) As Result
         Return RunTkCommand(RhinoDoc.ActiveDoc, mode)
     End Function
+    ' Runs the command as Rhino would, through the licence gate.
+    Public Function RunThroughGate(mode As RunMode) As Result
+        Return RunCommand(RhinoDoc.ActiveDoc, mode)
+    End Function
 End Class
 
 Public Class SelectUnderTest
@@ -45,4 +49,30 @@ Public Class RenameUnderTest
     Public Function Run(mode As RunMode) As Result
         Return RunTkCommand(RhinoDoc.ActiveDoc, mode)
     End Function
+End Class
+
+' Commands without the gate, and the plug-in class's own load and shutdown.
+
+Public Class AboutUnderTest
+    Inherits Cmd.TK_Command_About
+    Public Function Run(mode As RunMode) As Result
+        Return RunCommand(RhinoDoc.ActiveDoc, mode)
+    End Function
+End Class
+
+Public Class SetLicenseModeUnderTest
+    Inherits Global.MarineWeightSchedule.SelteRen.Selteren_SetLicenseModeCommand
+    Public Function Run(mode As RunMode) As Result
+        Return RunCommand(RhinoDoc.ActiveDoc, mode)
+    End Function
+End Class
+
+Public Class PlugInUnderTest
+    Inherits Cmd.MarineWeightSchedulePlugIn
+    Public Function Load() As PlugIns.LoadReturnCode
+        Return OnLoad("")
+    End Function
+    Public Sub Shutdown()
+        OnShutdown()
+    End Sub
 End Class

@@ -173,11 +173,6 @@ Namespace Rhino.Geometry
             Return FromRows(1, 0, 0, dx, 0, 1, 0, dy, 0, 0, 1, dz, 0, 0, 0, 1)
         End Function
 
-        Public Shared Function Scale(anchor As Point3d, scaleFactor As Double) As Transform
-            Dim k = 1 - scaleFactor
-            Return FromRows(scaleFactor, 0, 0, anchor.X * k, 0, scaleFactor, 0, anchor.Y * k, 0, 0, scaleFactor, anchor.Z * k, 0, 0, 0, 1)
-        End Function
-
         ''' <summary>Rotation by angleRadians (right hand) about the axis through center.</summary>
         Public Shared Function Rotation(angleRadians As Double, rotationAxis As Vector3d, rotationCenter As Point3d) As Transform
             Dim u = rotationAxis
@@ -378,29 +373,15 @@ Namespace Rhino.Geometry
             End Get
         End Property
 
-        Public Function GetLength() As Double
-            Dim l As Double = 0
-            For i = 1 To Vertices.Length - 1
-                l += Vertices(i - 1).DistanceTo(Vertices(i))
-            Next
-            Return l
-        End Function
-
         Public ReadOnly Property IsClosed As Boolean
             Get
-                Return Vertices.Length > 2 AndAlso PointAtStart = PointAtEnd
+                Return Vertices.Length > 2 AndAlso Vertices(0) = Vertices(Vertices.Length - 1)
             End Get
         End Property
 
         Public ReadOnly Property PointAtStart As Point3d
             Get
                 Return Vertices(0)
-            End Get
-        End Property
-
-        Public ReadOnly Property PointAtEnd As Point3d
-            Get
-                Return Vertices(Vertices.Length - 1)
             End Get
         End Property
 

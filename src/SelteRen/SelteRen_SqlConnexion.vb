@@ -9,7 +9,7 @@ Namespace SelteRen
 Public Class SelteRen_SqlConnexion
 
     ''' <summary>Seconds allowed to find and open the server, and to run one command.</summary>
-    Public Const TimeoutSeconds As Integer = 3
+    Private Const TimeoutSeconds As Integer = 3
 
     Private ReadOnly _Server As String
     Private ReadOnly _ConnectionString As String
@@ -21,12 +21,6 @@ Public Class SelteRen_SqlConnexion
             .ConnectTimeout = TimeoutSeconds, .Pooling = False}.ConnectionString
     End Sub
 
-    ''' <summary>The server name given to the constructor.</summary>
-    Public ReadOnly Property Server As String
-        Get
-            Return _Server
-        End Get
-    End Property
 
     ''' <summary>
     ''' Runs a query and returns the first column of its first row, or Nothing when the server can't answer

@@ -125,11 +125,10 @@ Namespace Rhino.Display
         Public ReadOnly Property Id As Guid = Guid.NewGuid()
         Public ReadOnly Property Size As Size
         Public Property DisplayMode As DisplayModeDescription
-        Public Property IsParallelProjection As Boolean
         Public Property CameraDirection As Vector3d = New Vector3d(1, 1, -1)
 
+        ''' <summary>The stand-in's views are always parallel projections.</summary>
         Public Function ChangeToParallelProjection(symmetricFrustum As Boolean) As Boolean
-            IsParallelProjection = True
             Return True
         End Function
 
@@ -177,12 +176,10 @@ Namespace Rhino.Display
     Public Class RhinoView
         Private _bitmap As Bitmap
 
-        Friend Sub New(title As String, viewport As RhinoViewport)
-            Me.Title = title
+        Friend Sub New(viewport As RhinoViewport)
             MainViewport = viewport
         End Sub
 
-        Public ReadOnly Property Title As String
         Public ReadOnly Property MainViewport As RhinoViewport
 
         Public ReadOnly Property ActiveViewport As RhinoViewport
@@ -233,7 +230,7 @@ Namespace Rhino.DocObjects.Tables
 
         ''' <summary>Adds a view of the given size; it becomes the active view.</summary>
         Public Function Add(title As String, projection As Display.DefinedViewportProjection, position As Drawing.Rectangle, floating As Boolean) As Display.RhinoView
-            Dim view As New Display.RhinoView(title, New Display.RhinoViewport(_document, position.Size))
+            Dim view As New Display.RhinoView(New Display.RhinoViewport(_document, position.Size))
             _views.Add(view)
             ActiveView = view
             Return view

@@ -170,12 +170,6 @@ Namespace Rhino.DocObjects
             Return _object
         End Function
 
-        Public ReadOnly Property ObjectId As Guid
-            Get
-                Return _object.Id
-            End Get
-        End Property
-
         Public Function Geometry() As GeometryBase
             Return _object.Geometry
         End Function

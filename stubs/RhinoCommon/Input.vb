@@ -106,12 +106,6 @@ Namespace Rhino.Input.Custom
             Return True
         End Function
 
-        Public ReadOnly Property ObjectCount As Integer
-            Get
-                Return _picked.Count
-            End Get
-        End Property
-
         Public Function [Object](index As Integer) As ObjRef
             Return If(index >= 0 AndAlso index < _picked.Count, _picked(index), Nothing)
         End Function

@@ -37,8 +37,8 @@ Public Class Ext_GBlock_ReadData
   End Property
 
   Protected Overrides Function RunCommand(doc As RhinoDoc, mode As RunMode) As Result
-    ' Sets the UI culture from Rhino's language so resource strings match it; numbers still format
-    ' with CurrentCulture.
+    ' Sets the UI culture from Rhino's language so resource strings match it; masses still format
+    ' with CurrentCulture, points with dots whatever the culture.
     Dim SetLanguageFromRhinoOptions As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
     Thread.CurrentThread.CurrentUICulture = New CultureInfo(SetLanguageFromRhinoOptions)
 
@@ -80,7 +80,7 @@ Public Class Ext_GBlock_ReadData
 
   '--Convert a Point3D in a string Separeted by Comas
   Private Function Pt3DToStr(obj As Point3d) As String
-    Return Math.Round(obj.X, 3) & "," & Math.Round(obj.Y, 3) & "," & Math.Round(obj.Z, 3)
+    Return Math.Round(obj.X, 3).ToString(CultureInfo.InvariantCulture) & "," & Math.Round(obj.Y, 3).ToString(CultureInfo.InvariantCulture) & "," & Math.Round(obj.Z, 3).ToString(CultureInfo.InvariantCulture)
   End Function
 
 End Class

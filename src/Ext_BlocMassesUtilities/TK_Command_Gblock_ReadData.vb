@@ -21,7 +21,7 @@ Public Class TK_Command_GBlock_ReadData
 
     Protected Overloads Overrides Function RunTkCommand(doc As Rhino.RhinoDoc, mode As Rhino.Commands.RunMode) As Rhino.Commands.Result
         Dim intLanguage As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
-        ' The UI culture only sets the resource language; number formatting below still uses the
+        ' The UI culture only sets the resource language; the mass below still formats with the
         ' thread's current culture.
         Thread.CurrentThread.CurrentUICulture = New CultureInfo(intLanguage)
 
@@ -69,11 +69,11 @@ Public Class TK_Command_GBlock_ReadData
     End Function
 
     Private Function Pt3DToStr(obj As Geometry.Point3d) As String
-        ' Rounding to 3 decimals, the point (1.23456, 2, 0) prints as "1.235,2,0" when the current
-        ' culture uses a dot as its decimal separator.
-        Return Math.Round(obj.X, 3) & "," &
-            Math.Round(obj.Y, 3) & "," &
-            Math.Round(obj.Z, 3)
+        ' Rounding to 3 decimals, the point (1.23456, 2, 0) prints as "1.235,2,0" whatever the
+        ' current culture's decimal separator.
+        Return Math.Round(obj.X, 3).ToString(CultureInfo.InvariantCulture) & "," &
+            Math.Round(obj.Y, 3).ToString(CultureInfo.InvariantCulture) & "," &
+            Math.Round(obj.Z, 3).ToString(CultureInfo.InvariantCulture)
     End Function
 
 End Class

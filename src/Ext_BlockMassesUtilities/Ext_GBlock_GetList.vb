@@ -49,7 +49,7 @@ Public Class Ext_GBlock_GetList
     s_Report = ""
     For Each o_Block As Rhino.DocObjects.InstanceDefinition In doc.InstanceDefinitions
       Dim o_bk As GCenterBlockDataClass = GCenterBlockDataClass.ReadFromGBlockDef(o_Block, doc)
-      Dim s_Name As String = FixNameLength("""" & o_Block.Name & """", i_MaxLength)
+      Dim s_Name As String = FixNameLength("""" & o_Block.Name & """", i_MaxLength + 2)
       Dim s_Line As String
       If o_bk Is Nothing Then
         s_Line = String.Format("{0}  {1}", s_Name, My.Resources.Gblock_Str_IsNotAGBlock)
@@ -77,12 +77,12 @@ Public Class Ext_GBlock_GetList
 
   '--Pad a name with spaces up to the given length
   Private Function FixNameLength(name As String, MaxLength As Integer) As String
-    ' The loop runs from name.Length to MaxLength inclusive and adds two spaces per pass. For
-    ' example, length 5 and MaxLength 8 give 4 passes, 8 spaces and a result of length 13.
+    ' The loop adds one space per missing character. For example, length 5 and MaxLength 8 give
+    ' 3 passes and a result of length 8.
     If name.Length < MaxLength Then
       Dim s_Result As String = name
-      For i As Integer = name.Length To MaxLength
-        s_Result &= "  "
+      For i As Integer = name.Length + 1 To MaxLength
+        s_Result &= " "
       Next
       Return s_Result
     Else

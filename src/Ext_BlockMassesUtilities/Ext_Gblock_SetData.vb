@@ -84,9 +84,9 @@ Public Class Ext_GBlock_SetData
     If Rhino.Input.RhinoGet.GetNumber(My.Resources.Gblock_Str_BlockMass & " (kg)", HasData, d_mass) <> Commands.Result.Success Then Return Result.Failure
     ' Scripted runs read the name from the command line so macros are not stopped by a dialog.
     If mode = RunMode.Scripted Then
-      Call Rhino.Input.RhinoGet.GetString(My.Resources.Gblock_Str_GBlockName, True, s_Name)
+      If Rhino.Input.RhinoGet.GetString(My.Resources.Gblock_Str_GBlockName, True, s_Name) <> Commands.Result.Success Then Return Result.Failure
     Else
-      Call Rhino.UI.Dialogs.ShowEditBox(My.Resources.STD_Name, My.Resources.Gblock_Str_GBlockName, s_Name, False, s_Name)
+      If Not Rhino.UI.Dialogs.ShowEditBox(My.Resources.STD_Name, My.Resources.Gblock_Str_GBlockName, s_Name, False, s_Name) Then Return Result.Failure
     End If
 
     GCenterBlockDataClass.SetGBlockData(rh_obj, d_mass, o_basePoint, s_Name)

@@ -47,9 +47,8 @@ Public Class TK_Command_GBlock_GetList
 
             Dim objGblock As GCenterBlockDataClass =
                     GCenterBlockDataClass.ReadFromGBlockDef(gBlockDef, doc)
-            ' The two quotes add two characters, so only names at least two characters shorter
-            ' than the longest one get padded.
-            Dim strNameWithQuote As String = FixNameLength("""" & gBlockDef.Name & """", intMaxLength)
+            ' The two quotes add two characters to every name, so to the padding target too.
+            Dim strNameWithQuote As String = FixNameLength("""" & gBlockDef.Name & """", intMaxLength + 2)
             Dim strLine As String
             If (objGblock Is Nothing) Then
                 strLine = String.Format("{0}  {1}",
@@ -84,12 +83,12 @@ Public Class TK_Command_GBlock_GetList
     End Function
 
     Private Function FixNameLength(name As String, MaxLength As Integer) As String
-        ' Each missing character adds two spaces, plus one extra pair. For example, a quoted
-        ' length of 4 with MaxLength 10 runs the loop 7 times, giving 4 + 14 = 18 characters.
+        ' Each missing character adds one space. For example, a quoted length of 4 with
+        ' MaxLength 10 runs the loop 6 times, giving 10 characters.
         If (name.Length < MaxLength) Then
             Dim strNewName As String = name
-            For i As Integer = name.Length To MaxLength
-                strNewName = strNewName & "  "
+            For i As Integer = name.Length + 1 To MaxLength
+                strNewName = strNewName & " "
             Next
             Return strNewName
         Else
@@ -133,11 +132,13 @@ Public Class Command_GBlock_Rename
         End If
 
         Dim strNewName As String = objGblock.Name
-        Dialogs.ShowEditBox("GBlock",
+        If Not Dialogs.ShowEditBox("GBlock",
                             "Enter the new GBlock's name",
                             objGblock.Name,
                             False,
-                            strNewName)
+                            strNewName) Then
+            Return Result.Cancel
+        End If
         objGblock.Name = strNewName
         ' The new name is written back onto the block definition, so every instance of it sees the
         ' change.
@@ -322,8 +323,8 @@ Public Class TK_Command_GBlock_SetData
 
         ' Demande a l'utilisateur la position du global gravity center
         Dim rgPt As Result = RhinoGet.GetPoint(My.Resources.Gblock_Str_SelectBlockGravityCenter, True, ptG)
-        ' Any prompt result other than Success ends the command before anything is written; the
-        ' data is saved only after all three prompts.
+        ' Any prompt result other than Success, the name's included, ends the command before
+        ' anything is written; the data is saved only after all three prompts.
         If (rgPt <> Result.Success) Then
             Return Result.Failure
         End If
@@ -337,9 +338,11 @@ Public Class TK_Command_GBlock_SetData
 
         ' Demande a l'utilisateur le nom du bloc
         If (mode = RunMode.Scripted) Then
-            RhinoGet.GetString(My.Resources.Gblock_Str_GBlockName, True, strObjName)
-        Else
-            Dialogs.ShowEditBox(My.Resources.STD_Name, My.Resources.Gblock_Str_GBlockName, strObjName, False, strObjName)
+            If (RhinoGet.GetString(My.Resources.Gblock_Str_GBlockName, True, strObjName) <> Result.Success) Then
+                Return Result.Failure
+            End If
+        ElseIf Not Dialogs.ShowEditBox(My.Resources.STD_Name, My.Resources.Gblock_Str_GBlockName, strObjName, False, strObjName) Then
+            Return Result.Failure
         End If
 
         ' Save the data

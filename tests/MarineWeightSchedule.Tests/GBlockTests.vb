@@ -120,6 +120,11 @@ Public Class GBlockTests
         Dim data = GCenterBlockDataClass.ReadFromGBlockDef(Definition(doc, "Pump"), doc)
         Assert.Equal("Bilge pump", data.Name)
         Assert.Equal(250, data.Mass)
+
+        ' A cancelled edit box renames nothing.
+        TestHost.Typing("Bilge pump" & vbLf, Sub() outcome = New RenameUnderTest().Run(RunMode.Interactive))
+        Assert.Equal(Result.Cancel, outcome)
+        Assert.Equal("Bilge pump", GCenterBlockDataClass.ReadFromGBlockDef(Definition(doc, "Pump"), doc).Name)
     End Sub
 
     <Fact>
@@ -171,6 +176,13 @@ Public Class GBlockTests
         TestHost.Typing("pump1" & vbLf, Sub() outcome = New SetDataUnderTest().Run(RunMode.Scripted))
         Assert.Equal(Result.Failure, outcome)
         Assert.Equal("", Definition(doc, "Pump").Description)
+
+        ' The input ends at the name prompt or its dialog: nothing is written either.
+        For Each mode In {RunMode.Scripted, RunMode.Interactive}
+            TestHost.Typing("pump1" & vbLf & "12,1,0" & vbLf & "250" & vbLf, Sub() outcome = New SetDataUnderTest().Run(mode))
+            Assert.Equal(Result.Failure, outcome)
+            Assert.Equal("", Definition(doc, "Pump").Description)
+        Next
 
         ' A pick that ends the input cancels before any prompt.
         TestHost.Typing("", Sub() outcome = New SetDataUnderTest().Run(RunMode.Scripted))

@@ -121,7 +121,7 @@ Namespace MarineStructureWorkshop
                                               .FilterIndex = 0,
                                               .RestoreDirectory = True,
                                               .AddExtension = True,
-                                              .DefaultExt = ".xslx"}
+                                              .DefaultExt = ".xlsx"}
       ' The suggested name comes from the worksession when there is one, otherwise from the
       ' document. ToLower applies to the whole name, so the suggestion is lowercase.
       If String.IsNullOrEmpty(doc.Worksession.FileName) Then
@@ -414,6 +414,7 @@ Namespace MarineStructureWorkshop
           Dim MyBitmap As System.Drawing.Bitmap = view.CaptureToBitmap(False, False, False)
           SelteRen_DotNetFunctions.ResizeBitmap(MyBitmap, 600, 480)
           Dim XXXX = CType(System.ComponentModel.TypeDescriptor.GetConverter(MyBitmap).ConvertTo(MyBitmap, GetType(Byte())), Byte())
+          MyBitmap.Dispose()
           Dim pictureIdx As Integer = Workbook.AddPicture(XXXX, PictureType.JPEG)
           Dim helper As ICreationHelper = Workbook.GetCreationHelper()
 
@@ -433,6 +434,7 @@ Namespace MarineStructureWorkshop
           MyBitmap = view.CaptureToBitmap(False, False, False)
           SelteRen_DotNetFunctions.ResizeBitmap(MyBitmap, 600, 480)
           XXXX = CType(System.ComponentModel.TypeDescriptor.GetConverter(MyBitmap).ConvertTo(MyBitmap, GetType(Byte())), Byte())
+          MyBitmap.Dispose()
           pictureIdx = Workbook.AddPicture(XXXX, PictureType.JPEG)
 
           'create picture
@@ -700,7 +702,13 @@ Namespace MarineStructureWorkshop
             ' list.
             If TSurface.IsSolid Then
               Dim Props As VolumeMassProperties = VolumeMassProperties.Compute(TSurface)
-              VolumesInThisLayer.Add(Props)
+              If Props Is Nothing Then
+                Res.ErrMessage &= "Error: Rhino was not able to compute the solid's volume (ID:""" & ObjectData.Id.ToString & """)" & vbCrLf & vbCrLf
+                ObjectData.Select(True, True, True, True, True, True)
+                Res.Success = False
+              Else
+                VolumesInThisLayer.Add(Props)
+              End If
             Else
               Dim AreaProp As AreaMassProperties = AreaMassProperties.Compute(TSurface)
               If AreaProp Is Nothing Then
@@ -725,7 +733,14 @@ Namespace MarineStructureWorkshop
             Dim TExtrusion = TryCast(ObjectData.Geometry, Extrusion)
             If TExtrusion Is Nothing OrElse TExtrusion.HasBrepForm = False Then Continue For
             If TExtrusion.ToBrep.IsSolid Then
-              VolumesInThisLayer.Add(VolumeMassProperties.Compute(TExtrusion.ToBrep))
+              Dim Props As VolumeMassProperties = VolumeMassProperties.Compute(TExtrusion.ToBrep)
+              If Props Is Nothing Then
+                Res.ErrMessage &= "Error: Rhino was not able to compute the solid's volume (ID:""" & ObjectData.Id.ToString & """)" & vbCrLf & vbCrLf
+                ObjectData.Select(True, True, True, True, True, True)
+                Res.Success = False
+              Else
+                VolumesInThisLayer.Add(Props)
+              End If
             Else
               ' An open Brep or Extrusion is accepted only with a single face, which is treated as
               ' a surface. Open polysurfaces with more faces are reported as errors.
@@ -756,7 +771,14 @@ Namespace MarineStructureWorkshop
             Dim TBrep = TryCast(ObjectData.Geometry, Brep)
             If TBrep Is Nothing Then Continue For
             If TBrep.IsSolid Then
-              VolumesInThisLayer.Add(VolumeMassProperties.Compute(TBrep))
+              Dim Props As VolumeMassProperties = VolumeMassProperties.Compute(TBrep)
+              If Props Is Nothing Then
+                Res.ErrMessage &= "Error: Rhino was not able to compute the solid's volume (ID:""" & ObjectData.Id.ToString & """)" & vbCrLf & vbCrLf
+                ObjectData.Select(True, True, True, True, True, True)
+                Res.Success = False
+              Else
+                VolumesInThisLayer.Add(Props)
+              End If
             Else
               If TBrep.Faces.Count = 1 Then
                 Dim AreaProp As AreaMassProperties = AreaMassProperties.Compute(TBrep.Faces(0))
@@ -897,7 +919,7 @@ Namespace MarineStructureWorkshop
           TotalPointsG = TotalPointsG + MyMass.Location
         Next
         TotalPointsG = TotalPointsG / PointsInThisLayer.Count
-        TotalPointsG.Z = CurrentLayerInfos.VerticalOffset
+        TotalPointsG.Z = TotalPointsG.Z + CurrentLayerInfos.VerticalOffset
         Dim GInertia As New Point3d(0, 0, 0)
         For Each MyMass As Point In PointsInThisLayer
           GInertia.X = GInertia.X + (((MyMass.Location.Y - TotalPointsG.Y) ^ 2 + (MyMass.Location.Z + CurrentLayerInfos.VerticalOffset - TotalPointsG.Z) ^ 2))

@@ -58,7 +58,7 @@ Public Class TK_Command_ProjectWeightReport
                 .FilterIndex = 0,
                 .RestoreDirectory = True,
                 .AddExtension = True,
-                .DefaultExt = ".xslx"
+                .DefaultExt = ".xlsx"
             }
 
         ' The default file name comes from the worksession when there is one, else from the
@@ -388,6 +388,7 @@ Public Class TK_Command_ProjectWeightReport
 
             'View Capture Image to excel Drawing
             Dim bytes() As Byte = ComponentModel.TypeDescriptor.GetConverter(ViewCapture).ConvertTo(ViewCapture, GetType(Byte()))
+            ViewCapture.Dispose()
             Dim idpic = Workbook.AddPicture(bytes, PictureType.PNG)
             Dim helper As ICreationHelper = Workbook.GetCreationHelper
             Dim Draw1 As IDrawing = sheet_Results.CreateDrawingPatriarch()
@@ -411,6 +412,7 @@ Public Class TK_Command_ProjectWeightReport
 
             'View Capture Image to excel Drawing
             bytes = ComponentModel.TypeDescriptor.GetConverter(ViewCapture).ConvertTo(ViewCapture, GetType(Byte()))
+            ViewCapture.Dispose()
             idpic = Workbook.AddPicture(bytes, PictureType.PNG)
             helper = Workbook.GetCreationHelper
             Dim Draw2 As IDrawing = sheet_Results.CreateDrawingPatriarch()
@@ -755,7 +757,14 @@ Public Class TK_Command_ProjectWeightReport
 
                     'Adding Planar Surface Volume and Margin to volume or area list
                     If srf.IsSolid Then
-                        ListOfVolumesProp.Add(VolumeMassProperties.Compute(srf))
+                        Dim VolumeProp As VolumeMassProperties = VolumeMassProperties.Compute(srf)
+                        If VolumeProp Is Nothing Then
+                            LayerWeightResult.ErrMessage &= "Error: Rhino was not able to compute the solid's volume (ID:""" & Obj.Id.ToString & """)" & vbNewLine & vbNewLine
+                            Obj.Select(True, True, True, True, True, True)
+                            LayerWeightResult.Success = False
+                        Else
+                            ListOfVolumesProp.Add(VolumeProp)
+                        End If
                     Else
                         Dim NewProp As AreaMassProperties = AreaMassProperties.Compute(srf)
                         If NewProp Is Nothing Then
@@ -788,7 +797,14 @@ Public Class TK_Command_ProjectWeightReport
                     If Extrusion.HasBrepForm Then
 
                         If Extrusion.ToBrep.IsSolid Then
-                            ListOfVolumesProp.Add(VolumeMassProperties.Compute(Extrusion.ToBrep))
+                            Dim VolumeProp As VolumeMassProperties = VolumeMassProperties.Compute(Extrusion.ToBrep)
+                            If VolumeProp Is Nothing Then
+                                LayerWeightResult.ErrMessage &= "Error: Rhino was not able to compute the solid's volume (ID:""" & Obj.Id.ToString & """)" & vbNewLine & vbNewLine
+                                Obj.Select(True, True, True, True, True, True)
+                                LayerWeightResult.Success = False
+                            Else
+                                ListOfVolumesProp.Add(VolumeProp)
+                            End If
                         Else
                             If Extrusion.ToBrep.Faces.Count = 1 Then
                                 Dim NewProp As AreaMassProperties = AreaMassProperties.Compute(Extrusion.ToBrep.Faces(0))
@@ -827,7 +843,14 @@ Public Class TK_Command_ProjectWeightReport
 
                     'Adding polySrf Volume and Margin to volume list
                     If polySrf.IsSolid Then
-                        ListOfVolumesProp.Add(VolumeMassProperties.Compute(polySrf))
+                        Dim VolumeProp As VolumeMassProperties = VolumeMassProperties.Compute(polySrf)
+                        If VolumeProp Is Nothing Then
+                            LayerWeightResult.ErrMessage &= "Error: Rhino was not able to compute the solid's volume (ID:""" & Obj.Id.ToString & """)" & vbNewLine & vbNewLine
+                            Obj.Select(True, True, True, True, True, True)
+                            LayerWeightResult.Success = False
+                        Else
+                            ListOfVolumesProp.Add(VolumeProp)
+                        End If
 
                         'Adding simple Single Surface to Surface List
                     ElseIf polySrf.Faces.Count = 1 Then
@@ -999,10 +1022,10 @@ Public Class TK_Command_ProjectWeightReport
                     ' 1.5.
                     BillOfMaterials.AddSurface(LInfos.LineicStiffenerDef, TotalLength * (LInfos.LineicStiffenerWidth + LInfos.LineicStiffenerFoldWidth), LInfos.Margin)
                 Else
-                    ' An unfolded stiffener adds its plate area plus a secondary profile of the
-                    ' full length.
+                    ' An unfolded stiffener adds its plate area plus, when it has one, a secondary
+                    ' profile of the full length.
                     BillOfMaterials.AddSurface(LInfos.LineicStiffenerDef, TotalLength * LInfos.LineicStiffenerWidth, LInfos.Margin)
-                    BillOfMaterials.AddCurve(LInfos.LineicStiffenerSecondaryDef, TotalLength, LInfos.Margin)
+                    If LInfos.LineicStiffenerSecondaryDef <> "" Then BillOfMaterials.AddCurve(LInfos.LineicStiffenerSecondaryDef, TotalLength, LInfos.Margin)
                 End If
             Else
                 BillOfMaterials.AddCurve(LInfos.ShortName, TotalLength, LInfos.Margin)

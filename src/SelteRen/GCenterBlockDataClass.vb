@@ -474,7 +474,7 @@ Public Class GCenterBlockDataClass
         End If
 
         'LineicStiffener (HP Profile) definition
-        Dim LineicstiffenerRegex = New Regex("(?:A|a|w|W)\:(?<StiffenerDef>(?<StiffenerWidth>\d+)x(?<StiffenerThickess>\d+))\s*(?:(?<StiffenerFoldDef>(?:BT|BF)(?<StiffenerFoldWidth>\d+))|(?:S|s|f|F)\:(?<StiffenerSecondaryDef>(?<StiffenerSecondaryWidth>(?:\d)+)x(?:\d)+))",
+        Dim LineicstiffenerRegex = New Regex("(?:A|a|w|W)\:(?<StiffenerDef>(?<StiffenerWidth>\d+)x(?<StiffenerThickess>\d+))\s*(?<StiffenerFoldDef>(?:BT|BF)(?<StiffenerFoldWidth>\d+))?\s*(?:(?:S|s|f|F)\:(?<StiffenerSecondaryDef>(?<StiffenerSecondaryWidth>(?:\d)+)x(?:\d)+))?",
             RegexOptions.Multiline Or RegexOptions.Compiled Or RegexOptions.IgnorePatternWhitespace Or RegexOptions.CultureInvariant)
         'A:[StiffenerDef]<Space>([Fold])<Space>(S:[SecondaryDef])
         '
@@ -593,8 +593,8 @@ Public Class GCenterBlockDataClass
         Public Property LineicStiffenerSecondaryWidth As Double = 0.0
         Public ReadOnly Property IsFoldedLineicStiffener As Boolean
             Get
-                ' True only for a fold definition without a secondary profile, which is the only
-                ' combination one match can produce with a fold.
+                ' True only for a fold definition without a secondary profile; a name with both
+                ' counts as unfolded.
                 Return Not String.IsNullOrEmpty(_LineicStiffenerFoldDef) AndAlso String.IsNullOrEmpty(_LineicStiffenerSecondaryDef)
             End Get
         End Property

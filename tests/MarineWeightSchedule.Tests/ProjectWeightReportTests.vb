@@ -31,15 +31,16 @@ Public Class ProjectWeightReportTests
         Return NurbsSurface.CreateFromCorners(Point3d.Origin, New Point3d(x, 0, 0), New Point3d(x, y, 0), New Point3d(0, y, 0))
     End Function
 
-    ''' <summary>Runs the report's workbook method on the template; returns its result, the workbook and what it printed.</summary>
-    Private Function BuildWorkbook(doc As RhinoDoc, ByRef workbook As IWorkbook, Optional ByRef output As String = "") As Result
+    ''' <summary>Runs the report's workbook method (of the older copy when asked) on the template; returns its result, the workbook and what it printed.</summary>
+    Private Function BuildWorkbook(doc As RhinoDoc, ByRef workbook As IWorkbook, Optional ByRef output As String = "", Optional older As Boolean = False) As Result
         Dim template As String = Path.Combine(Path.GetDirectoryName(GetType(Report).Assembly.Location), "PWE_Model.xlsx")
         Using stream As New FileStream(template, FileMode.Open, FileAccess.Read)
             workbook = New XSSFWorkbook(stream)
         End Using
-        Dim args As Object() = {workbook, doc, 1.0}
+        Dim report As Object = If(older, New Global.MarineWeightSchedule.MarineStructureWorkshop.ExT_ProjectWeightReport(), New Report())
+        Dim args As Object() = If(older, {workbook, doc}, {workbook, doc, 1.0})
         Dim outcome As Result
-        output = TestHost.Typing("", Sub() outcome = CType(GetType(Report).GetMethod("WeigthEstimateReportToWorkBook", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New Report(), args), Result))
+        output = TestHost.Typing("", Sub() outcome = CType(report.GetType().GetMethod("WeigthEstimateReportToWorkBook", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(report, args), Result))
         Return outcome
     End Function
 
@@ -158,10 +159,31 @@ Public Class ProjectWeightReportTests
         Assert.False(secondary.IsFoldedLineicStiffener)
         Assert.Equal("80x8", secondary.LineicStiffenerSecondaryDef)
 
+        ' A main profile alone is a lineic stiffener; a fold and a secondary profile are both read.
+        Dim profile = GCenterBlockDataClass.GetLayerInfos(New Layer With {.Name = "Longitudinals A:120x6"})
+        Assert.True(profile.HasLineicStiffener)
+        Assert.Equal(120, profile.LineicStiffenerWidth)
+        Dim both = GCenterBlockDataClass.GetLayerInfos(New Layer With {.Name = "Web frames A:300x12 BF60 S:90x8"})
+        Assert.Equal(60, both.LineicStiffenerFoldWidth)
+        Assert.Equal("90x8", both.LineicStiffenerSecondaryDef)
+
         Dim surfacic = GCenterBlockDataClass.GetLayerInfos(New Layer With {.Name = "S:200x10 (15)"})
         Assert.True(surfacic.IsSurfacicStiffener)
         Assert.Equal(200, surfacic.SurfacicStiffenerWidth)
         Assert.Equal(0, GCenterBlockDataClass.GetLayerInfos(New Layer With {.Name = "Plain"}).Mass)
+    End Sub
+
+    <Fact>
+    Public Sub PointLayersKeepTheirHeightPlusTheOffsetInBothReports()
+        Dim doc = NewMillimetreDoc()
+        Dim fittings = OnLayer(doc, "Fittings (12) |0.3|")
+        doc.Objects.AddPoint(New Point3d(0, 0, 100), fittings)
+        doc.Objects.AddPoint(New Point3d(10, 0, 300), fittings)
+        For Each older In {False, True}
+            Dim workbook As IWorkbook = Nothing
+            Assert.Equal(Result.Success, BuildWorkbook(doc, workbook, older:=older))
+            Assert.Equal(200.3, ValueOf(workbook, "Points", "Fittings", 7), 6)
+        Next
     End Sub
 
     <Fact>

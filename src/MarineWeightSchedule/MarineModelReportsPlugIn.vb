@@ -66,6 +66,7 @@ Public Class MarineModelReportsPlugIn
       RhinoApp.Write("Checking updates... ")
       RhinoApp.WriteLine(SelteRen_License.LookForUpdates(o_SqlDbClient, ProductName, Instance.Id))
       My.Settings.LastUpdateCheck = Date.Today
+      My.Settings.Save()
     End If
 
     ' Adds "TK_"-prefixed aliases for the commands, and only once the licence has passed.

@@ -556,7 +556,7 @@ Public Class GCenterBlockDataClass
             End Get
             Set(value As String)
                 ' Only spaces are trimmed, not tabs or other whitespace.
-                _ShortName = value.Trim(CType(" ", Char))
+                _ShortName = value.Trim(" "c)
             End Set
         End Property
 
@@ -565,19 +565,19 @@ Public Class GCenterBlockDataClass
                 Return _FullName
             End Get
             Set(value As String)
-                _FullName = value.Trim(CType(" ", Char))
+                _FullName = value.Trim(" "c)
             End Set
         End Property
 
         Public ReadOnly Property ShortNameWithStiffener As String
             Get
-                Return _ShortName.Trim(CType(" ", Char)) & IIf(String.IsNullOrWhiteSpace(_SurfaceImplicitStiffenerName), "", " [" & _SurfaceImplicitStiffenerName.Trim(CType(" ", Char)) & "]")
+                Return _ShortName.Trim(" "c) & IIf(String.IsNullOrWhiteSpace(_SurfaceImplicitStiffenerName), "", " [" & _SurfaceImplicitStiffenerName.Trim(" "c) & "]")
             End Get
         End Property
 
         Public ReadOnly Property FullNameWithStiffenner As String
             Get
-                Return _FullName.Trim(CType(" ", Char)) & IIf(String.IsNullOrWhiteSpace(_SurfaceImplicitStiffenerName), "", " [" & _SurfaceImplicitStiffenerName.Trim(CType(" ", Char)) & "]")
+                Return _FullName.Trim(" "c) & IIf(String.IsNullOrWhiteSpace(_SurfaceImplicitStiffenerName), "", " [" & _SurfaceImplicitStiffenerName.Trim(" "c) & "]")
             End Get
         End Property
 

@@ -275,13 +275,13 @@ Namespace MarineStructureWorkshop
         Rhino.UI.Dialogs.ShowMessage(ErrMsg, "Project Weight Estimate - ERROR")
         Return Result.Failure
       Else
-        Dim MassSumRef As New String("")
-        Dim XgRef As New String("")
-        Dim YgRef As New String("")
-        Dim ZgRef As New String("")
-        Dim IxxRef As New String("")
-        Dim IyyRef As New String("")
-        Dim IzzRef As New String("")
+        Dim MassSumRef As String = ""
+        Dim XgRef As String = ""
+        Dim YgRef As String = ""
+        Dim ZgRef As String = ""
+        Dim IxxRef As String = ""
+        Dim IyyRef As String = ""
+        Dim IzzRef As String = ""
 
         ' Each total row must be built right before its FillResultSheet call. The seven reference
         ' strings are overwritten on every call, so the Results row copies only the sheet that was

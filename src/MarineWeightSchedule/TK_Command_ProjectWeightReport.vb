@@ -255,13 +255,13 @@ Public Class TK_Command_ProjectWeightReport
 
 
         'Fill Results
-        Dim ResultMass As New String("")
-        Dim ResultXg As New String("")
-        Dim ResultYg As New String("")
-        Dim ResultZg As New String("")
-        Dim ResultIxx As New String("")
-        Dim ResultIyy As New String("")
-        Dim ResultIzz As New String("")
+        Dim ResultMass As String = ""
+        Dim ResultXg As String = ""
+        Dim ResultYg As String = ""
+        Dim ResultZg As String = ""
+        Dim ResultIxx As String = ""
+        Dim ResultIyy As String = ""
+        Dim ResultIzz As String = ""
 
         ' The totals row must be created before FillResultsRows runs: GetRangeByColumn takes
         ' LastRowNum - 1 as the last data row, so this row has to be the sheet's last one by then.
@@ -646,14 +646,13 @@ Public Class TK_Command_ProjectWeightReport
             ' It lines up only because WriteItemToIRow and the block loop create cells 0 to 13 in
             ' order. With no data rows, the lookup hits the new, still empty totals row and
             ' throws, so the range falls back to "0" and the formulas become SUM(0).
-            Dim Result As String = String.Format(
+            Return String.Format(
                 "{0}:{1}",
                 New NPOI.SS.Util.CellReference(Sheet.GetRow(TitleRow.RowNum + 1).Cells(ColumnIndex)).FormatAsString,
                 New NPOI.SS.Util.CellReference(Sheet.GetRow(Sheet.LastRowNum - 1).Cells(ColumnIndex)).FormatAsString
             )
-            Return Result
         Catch ex As Exception
-            Return CStr(0)
+            Return "0"
         End Try
     End Function
 

@@ -33,7 +33,7 @@ Public MustInherit Class Command_About
         Dim Plugin As Selteren_PluginAbstractClass = TryCast(MyBase.PlugIn, Selteren_PluginAbstractClass)
 
         ' Generate about message
-        Dim aboutMsg As String = CStr(AboutTemplate.GetAboutMessage(Plugin.ProductCommercialName, SelteRen_License.LookForUpdates(Licensor, Plugin.ProductCommercialName, MyBase.PlugIn.Id), Plugin.LicenseStatus.MessageFeedback, Plugin.ChangelogFileName))
+        Dim aboutMsg As String = AboutTemplate.GetAboutMessage(Plugin.ProductCommercialName, SelteRen_License.LookForUpdates(Licensor, Plugin.ProductCommercialName, MyBase.PlugIn.Id), Plugin.LicenseStatus.MessageFeedback, Plugin.ChangelogFileName)
 
         ' List all available commands
         aboutMsg &= MyBase.PlugIn.GetCommands().Length & " available commands:" & vbNewLine & vbNewLine

@@ -225,40 +225,40 @@ Namespace MarineStructureWorkshop
                                                      "Ixx ({0}⁵)", "Iyy ({0}⁵)", "Izz ({0}⁵)",
                                                      "Ixx (kg.{0}²)", "Iyy(kg.{0}²)", "Izz (kg.{0}²)"},
               DocSystemString, True)
-      Dim _Dirs As New List(Of String)
+      Dim ModelNames As New List(Of String)
 
       ' Rows are grouped per source: one pass per worksession model file name, then one for layers
       ' local to the document, in that order.
-      For Each _dir In doc.Worksession.ModelPaths
-        _Dirs.Add(My.Computer.FileSystem.GetFileInfo(_dir).Name)
+      For Each ModelPath In doc.Worksession.ModelPaths
+        ModelNames.Add(My.Computer.FileSystem.GetFileInfo(ModelPath).Name)
       Next
-      _Dirs.Add("ActiveDoc")
+      ModelNames.Add("ActiveDoc")
       Dim Success As Boolean = True
       Dim ErrMsg As String = ""
       ' The meter is advanced by one, relative to its position, for each layer processed. Its
       ' upper bound also covers hidden and skipped layers.
       Rhino.UI.StatusBar.ShowProgressMeter(0, doc.Layers.Count + 5, "Computing..", False, True)
 
-      For Each _Workingdir In _Dirs
+      For Each ModelName In ModelNames
         For Each CurrentLayer As Layer In doc.Layers
           If Not CurrentLayer.IsVisible Then Continue For
           If CurrentLayer.Name IsNot Nothing OrElse String.IsNullOrEmpty(CurrentLayer.FullPath) Then
-            Dim BlockDefName = ""
+            Dim LayerReference = ""
             If CurrentLayer.IsReference Then
               Try
                 ' A reference layer counts toward a model file only when the text before its first
                 ' ':' equals that file's name. If the split fails, the name stays empty and the
                 ' layer matches no working file.
-                BlockDefName = CurrentLayer.FullPath.Split(":"c)(0)
+                LayerReference = CurrentLayer.FullPath.Split(":"c)(0)
               Catch ex As Exception
-                BlockDefName = ""
+                LayerReference = ""
               End Try
             Else
-              BlockDefName = "ActiveDoc"
+              LayerReference = "ActiveDoc"
             End If
             ' Each layer is processed only in the pass for its own source, so no layer is written
             ' twice.
-            If BlockDefName <> _Workingdir Then Continue For
+            If LayerReference <> ModelName Then Continue For
 
             Dim Res As ELW_Result = EstimateLayerWeight(doc, CurrentLayer, Workbook)
             If Not Res.Success Then
@@ -413,9 +413,9 @@ Namespace MarineStructureWorkshop
           view.Redraw()
           Dim MyBitmap As System.Drawing.Bitmap = view.CaptureToBitmap(False, False, False)
           SelteRen_DotNetFunctions.ResizeBitmap(MyBitmap, 600, 480)
-          Dim XXXX = CType(System.ComponentModel.TypeDescriptor.GetConverter(MyBitmap).ConvertTo(MyBitmap, GetType(Byte())), Byte())
+          Dim PictureBytes = CType(System.ComponentModel.TypeDescriptor.GetConverter(MyBitmap).ConvertTo(MyBitmap, GetType(Byte())), Byte())
           MyBitmap.Dispose()
-          Dim pictureIdx As Integer = Workbook.AddPicture(XXXX, PictureType.JPEG)
+          Dim pictureIdx As Integer = Workbook.AddPicture(PictureBytes, PictureType.JPEG)
           Dim helper As ICreationHelper = Workbook.GetCreationHelper()
 
           'create picture
@@ -433,9 +433,9 @@ Namespace MarineStructureWorkshop
           view.Redraw()
           MyBitmap = view.CaptureToBitmap(False, False, False)
           SelteRen_DotNetFunctions.ResizeBitmap(MyBitmap, 600, 480)
-          XXXX = CType(System.ComponentModel.TypeDescriptor.GetConverter(MyBitmap).ConvertTo(MyBitmap, GetType(Byte())), Byte())
+          PictureBytes = CType(System.ComponentModel.TypeDescriptor.GetConverter(MyBitmap).ConvertTo(MyBitmap, GetType(Byte())), Byte())
           MyBitmap.Dispose()
-          pictureIdx = Workbook.AddPicture(XXXX, PictureType.JPEG)
+          pictureIdx = Workbook.AddPicture(PictureBytes, PictureType.JPEG)
 
           'create picture
           helper = Workbook.GetCreationHelper()
@@ -683,8 +683,7 @@ Namespace MarineStructureWorkshop
       Dim SurfacesInThisLayer As New List(Of AreaMassProperties)
 
       Dim CurrentLayerObjects As RhinoObject() = doc.Objects.FindByLayer(CurrentLayer)
-      For Each CurrentLayerObject As RhinoObject In CurrentLayerObjects
-        Dim ObjectData As RhinoObject = CurrentLayerObject
+      For Each ObjectData As RhinoObject In CurrentLayerObjects
         Select Case ObjectData.ObjectType
           Case ObjectType.Point
             Dim LayerObjectCentroid = TryCast(ObjectData.Geometry, Point)
@@ -934,28 +933,28 @@ Namespace MarineStructureWorkshop
 
       For I1 = 0 To BlockDefsInThisLayer.Count - 1
         Dim CurrentBlockGCenter As Rhino.Geometry.Point3d = Point3d.Unset
-        Dim CurrentBlockGCenterScaled As Rhino.Geometry.Point3d = Point3d.Unset
-        Dim CurrentBlockInstanceIDs As String = Nothing
+        Dim CurrentBlockGInertia As Rhino.Geometry.Point3d = Point3d.Unset
+        Dim CurrentBlockName As String = Nothing
         Dim CurrentBlockMass As Double = 0
-        Dim CurrentBlockGyration As Double = 0
+        Dim CurrentBlockUnitaryMass As Double = 0
         Dim InstanceCount As Integer = 0
 
         If Not GCenterBlockDataClass.GetGblockDefinitionGroupedData(BlockDefsInThisLayer(I1),
-                                                                     CurrentBlockInstanceIDs,
+                                                                     CurrentBlockName,
                                                                      CurrentBlockMass,
                                                                      CurrentBlockGCenter,
-                                                                     CurrentBlockGyration,
+                                                                     CurrentBlockUnitaryMass,
                                                                      InstanceCount,
-                                                                     CurrentBlockGCenterScaled, True, CurrentLayer.Index) Then
+                                                                     CurrentBlockGInertia, True, CurrentLayer.Index) Then
           ' Without grouped data, the item name flags the block so the row stays visible in the
           ' report with its counts left at zero.
-          CurrentBlockInstanceIDs = CurrentLayerInfos.ShortName & " // MissingData - " & BlockDefsInThisLayer(I1).Name
+          CurrentBlockName = CurrentLayerInfos.ShortName & " // MissingData - " & BlockDefsInThisLayer(I1).Name
         End If
         ' Block rows go to the Points sheet, one per block definition used on the layer, after the
         ' layer's own point row.
         _Row = sheet_Points.CreateRow(sheet_Points.LastRowNum + 1)
         With _Row.CreateCell(0, CellType.String)
-          .SetCellValue(CurrentBlockInstanceIDs)
+          .SetCellValue(CurrentBlockName)
           .CellStyle = ContentCellStyle
         End With
         With _Row.CreateCell(1, CellType.Numeric)
@@ -963,7 +962,7 @@ Namespace MarineStructureWorkshop
           .CellStyle = ContentCellStyle
         End With
         With _Row.CreateCell(2, CellType.Numeric)
-          .SetCellValue(CurrentBlockGyration)
+          .SetCellValue(CurrentBlockUnitaryMass)
           .CellStyle = ContentCellStyle
         End With
         With _Row.CreateCell(3, CellType.Formula)
@@ -989,15 +988,15 @@ Namespace MarineStructureWorkshop
           .CellStyle = ContentCellStyle
         End With
         With _Row.CreateCell(8, CellType.Numeric)
-          .SetCellValue(CurrentBlockGCenterScaled.X)
+          .SetCellValue(CurrentBlockGInertia.X)
           .CellStyle = ContentCellStyle
         End With
         With _Row.CreateCell(9, CellType.Numeric)
-          .SetCellValue(CurrentBlockGCenterScaled.Y)
+          .SetCellValue(CurrentBlockGInertia.Y)
           .CellStyle = ContentCellStyle
         End With
         With _Row.CreateCell(10, CellType.Numeric)
-          .SetCellValue(CurrentBlockGCenterScaled.Z)
+          .SetCellValue(CurrentBlockGInertia.Z)
           .CellStyle = ContentCellStyle
         End With
         With _Row.CreateCell(11, CellType.Formula)

@@ -186,12 +186,12 @@ Public Class TK_Command_ProjectWeightReport
 
 
         'Preparing BillOfMaterialsList
-        Dim LayerNames As New List(Of String)
+        Dim ModelNames As New List(Of String)
         ' Reference models are matched by file name only, without the folder.
         For Each RefPath As String In doc.Worksession.ModelPaths
-            LayerNames.Add(My.Computer.FileSystem.GetFileInfo(RefPath).Name)
+            ModelNames.Add(My.Computer.FileSystem.GetFileInfo(RefPath).Name)
         Next
-        LayerNames.Add("ActiveDoc")
+        ModelNames.Add("ActiveDoc")
 
 
         Dim BillOfMaterialsList As New BoM
@@ -204,7 +204,7 @@ Public Class TK_Command_ProjectWeightReport
         ' Rows are written grouped by source: reference models in worksession order first, then
         ' layers of the active document ("ActiveDoc"). A reference layer whose first path segment
         ' matches no model file name is not reported.
-        For Each LayerName As String In LayerNames
+        For Each ModelName As String In ModelNames
 
             For Each RhLayer As Rhino.DocObjects.Layer In doc.Layers
                 If RhLayer.IsVisible Then
@@ -226,7 +226,7 @@ Public Class TK_Command_ProjectWeightReport
                         End If
                         '=======================================================
 
-                        If CurrentLayerReference = LayerName Then
+                        If CurrentLayerReference = ModelName Then
                             Dim LayerResult As ELW_Result = EstimateLayerWeight(doc, RhLayer, Workbook, BillOfMaterialsList)
                             ' All layers are still processed so that every failing object is
                             ' reported and selected in one run. Any single failure stops the

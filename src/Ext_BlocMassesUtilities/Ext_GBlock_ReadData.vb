@@ -39,8 +39,8 @@ Public Class Ext_GBlock_ReadData
   Protected Overrides Function RunCommand(doc As RhinoDoc, mode As RunMode) As Result
     ' Sets the UI culture from Rhino's language so resource strings match it; masses still format
     ' with CurrentCulture, points with dots whatever the culture.
-    Dim SetLanguageFromRhinoOptions As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
-    Thread.CurrentThread.CurrentUICulture = New CultureInfo(SetLanguageFromRhinoOptions)
+    Dim i_Language As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
+    Thread.CurrentThread.CurrentUICulture = New CultureInfo(i_Language)
 
     '--Read the existing data
     Dim go As New GCenterBlockDataClass.GetInstanceRef
@@ -66,10 +66,10 @@ Public Class Ext_GBlock_ReadData
 
     Dim defBasePoint As New Point3d(0, 0, 0)
     Dim instRef As InstanceReferenceGeometry = CType(rh_obj.Geometry, InstanceReferenceGeometry)
-    Dim s As String = ""
-    Dim d As Double = 0
-    ' Only the returned base point is printed; the s and d outputs are not shown.
-    GCenterBlockDataClass.GetGblockDefinitionGroupedData(instRef, s, d, defBasePoint)
+    Dim s_GroupName As String = ""
+    Dim d_GroupMass As Double = 0
+    ' Only the returned base point is printed; the group name and mass are not shown.
+    GCenterBlockDataClass.GetGblockDefinitionGroupedData(instRef, s_GroupName, d_GroupMass, defBasePoint)
     RhinoApp.WriteLine(My.Resources.Gblock_Str_GroupGLocation & ": " & Pt3DToStr(defBasePoint))
 
     Return Result.Success

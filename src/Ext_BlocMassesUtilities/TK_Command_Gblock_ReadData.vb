@@ -26,30 +26,30 @@ Public Class TK_Command_GBlock_ReadData
         Thread.CurrentThread.CurrentUICulture = New CultureInfo(intLanguage)
 
         '1. Vérifie que l'objet selectionné est bien un GBlock
-        Dim gCenterBlock As New SelteRen.GCenterBlockDataClass.GetInstanceRef()
-        gCenterBlock.SetCommandPrompt(My.Resources.Gblock_Str_SelectABlockInst)
-        gCenterBlock.EnablePreSelect(True, True)
-        gCenterBlock.Get()
+        Dim go As New SelteRen.GCenterBlockDataClass.GetInstanceRef()
+        go.SetCommandPrompt(My.Resources.Gblock_Str_SelectABlockInst)
+        go.EnablePreSelect(True, True)
+        go.Get()
 
         ' Check if command was cancelled
-        If (gCenterBlock.CommandResult() <> Rhino.Commands.Result.Success) Then Return Rhino.Commands.Result.Nothing
+        If (go.CommandResult() <> Rhino.Commands.Result.Success) Then Return Rhino.Commands.Result.Nothing
         ' Check if object is a gblock with ptG data
-        If (gCenterBlock.Object(0) Is Nothing) Then
+        If (go.Object(0) Is Nothing) Then
             Return Rhino.Commands.Result.Failure
         End If
 
         ' Check if port GBlock, if it's, extract data
-        Dim rhObject As Rhino.DocObjects.RhinoObject = gCenterBlock.Object(0).Object()
+        Dim rhObject As Rhino.DocObjects.RhinoObject = go.Object(0).Object()
         Dim gClass As SelteRen.GCenterBlockDataClass = Nothing
-        Dim ptGLocal As Geometry.Point3d
-        ' GetGBlockData fills gClass and ptGLocal by reference. On failure the command stops
+        Dim ptGWorld As Geometry.Point3d
+        ' GetGBlockData fills gClass and ptGWorld by reference. On failure the command stops
         ' before reading the group data.
-        If SelteRen.GCenterBlockDataClass.GetGBlockData(rhObject, gClass, ptGLocal) Then
+        If SelteRen.GCenterBlockDataClass.GetGBlockData(rhObject, gClass, ptGWorld) Then
             ' Display gblock information (name, mass and Point3d)
             Rhino.RhinoApp.WriteLine(gClass.Name & ": " &
                                      gClass.MassWithUnit &
                                      "  (" &
-                                     Pt3DToStr(ptGLocal) & ")")
+                                     Pt3DToStr(ptGWorld) & ")")
         Else
             Rhino.RhinoApp.WriteLine(My.Resources.Gblock_Str_MissingGCenterData)
             Return Rhino.Commands.Result.Failure

@@ -33,8 +33,8 @@ Public Class Ext_GBlock_GetList
   End Property
 
   Protected Overrides Function RunCommand(doc As RhinoDoc, mode As RunMode) As Result
-    Dim SetLanguageFromRhinoOptions As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
-    Thread.CurrentThread.CurrentUICulture = New CultureInfo(SetLanguageFromRhinoOptions)
+    Dim i_Language As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
+    Thread.CurrentThread.CurrentUICulture = New CultureInfo(i_Language)
 
     '--Find the longest block name
     Dim i_MaxLength As Integer = 1

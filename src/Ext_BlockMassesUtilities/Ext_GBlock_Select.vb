@@ -36,8 +36,8 @@ Public Class Ext_Gblock_Select
   End Property
 
   Protected Overrides Function RunCommand(doc As RhinoDoc, ByVal mode As RunMode) As Result
-    Dim SetLanguageFromRhinoOptions As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
-    Thread.CurrentThread.CurrentUICulture = New CultureInfo(SetLanguageFromRhinoOptions)
+    Dim i_Language As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
+    Thread.CurrentThread.CurrentUICulture = New CultureInfo(i_Language)
 
     '--Find all gblocks
     Dim l_Blocks As New List(Of String)

@@ -34,8 +34,8 @@ Public Class Ext_GBlock_SelectNextMissingData
   End Property
 
   Protected Overrides Function RunCommand(doc As RhinoDoc, mode As RunMode) As Result
-    Dim SetLanguageFromRhinoOptions As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
-    Thread.CurrentThread.CurrentUICulture = New CultureInfo(SetLanguageFromRhinoOptions)
+    Dim i_Language As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
+    Thread.CurrentThread.CurrentUICulture = New CultureInfo(i_Language)
 
     '--Find the block instances without gravity center data
     Dim l_Missing As New List(Of Rhino.DocObjects.InstanceObject)

@@ -39,8 +39,8 @@ Public Class Ext_GBlock_SetData
   Protected Overrides Function RunCommand(doc As RhinoDoc, mode As RunMode) As Result
     ' The UI culture follows Rhino's language so My.Resources prompts load in that language;
     ' CurrentCulture, which formats numbers, is left unchanged.
-    Dim SetLanguageFromRhinoOptions As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
-    Thread.CurrentThread.CurrentUICulture = New CultureInfo(SetLanguageFromRhinoOptions)
+    Dim i_Language As Integer = Rhino.ApplicationSettings.AppearanceSettings.LanguageIdentifier
+    Thread.CurrentThread.CurrentUICulture = New CultureInfo(i_Language)
 
     Dim go As New GCenterBlockDataClass.GetInstanceRef
     go.SetCommandPrompt(My.Resources.Gblock_Str_SelectABlockInst)

@@ -285,29 +285,29 @@ Public Class TK_Command_GBlock_SetData
         Dim intLanguage As Integer = ApplicationSettings.AppearanceSettings.LanguageIdentifier
         Thread.CurrentThread.CurrentUICulture = New CultureInfo(intLanguage)
         ' Demande a l'utilisateur de selectionne l'objet a mettre a jour
-        Dim gCenterBlock As New GCenterBlockDataClass.GetInstanceRef()
-        gCenterBlock.SetCommandPrompt(My.Resources.Gblock_Str_SelectABlockInst)
-        gCenterBlock.EnablePreSelect(True, True)
-        gCenterBlock.Get()
+        Dim go As New GCenterBlockDataClass.GetInstanceRef()
+        go.SetCommandPrompt(My.Resources.Gblock_Str_SelectABlockInst)
+        go.EnablePreSelect(True, True)
+        go.Get()
 
         ' A cancelled pick returns Nothing, so no failure is reported.
-        If (gCenterBlock.CommandResult() <> Result.Success) Then Return Result.Nothing
-        If (gCenterBlock.Object(0) Is Nothing) Then Return Result.Failure
+        If (go.CommandResult() <> Result.Success) Then Return Result.Nothing
+        If (go.Object(0) Is Nothing) Then Return Result.Failure
 
         ' Recupere les information de GCenter si elle exist
-        Dim rhObject As RhinoObject = gCenterBlock.Object(0).Object()
+        Dim rhObject As RhinoObject = go.Object(0).Object()
         Dim ptG As Geometry.Point3d = New Geometry.Point3d()
         Dim dblMass As Double = 0
         Dim strObjName As String = ""
 
         ' Get existing data
         Dim objGblock As New GCenterBlockDataClass()
-        Dim ptGoblock As New Geometry.Point3d()
-        Dim bRet As Boolean = GCenterBlockDataClass.GetGBlockData(rhObject, objGblock, ptGoblock)
+        Dim ptGBlock As New Geometry.Point3d()
+        Dim bRet As Boolean = GCenterBlockDataClass.GetGBlockData(rhObject, objGblock, ptGBlock)
         ' When data already exists, the point, mass and name are pre-filled so the user can keep
         ' them.
         If (bRet) Then
-            ptG = ptGoblock
+            ptG = ptGBlock
             dblMass = objGblock.Mass
             strObjName = objGblock.Name
         Else

@@ -55,22 +55,22 @@ Public Class Ext_GBlock_ReadData
 
     ' o_bk is read only in the True branch of GetGBlockData.
     Dim o_bk As GCenterBlockDataClass = Nothing
-    Dim instanceBasePoint As New Point3d
-    If GCenterBlockDataClass.GetGBlockData(rh_obj, o_bk, instanceBasePoint) Then
-      RhinoApp.WriteLine(o_bk.Name & ": " & o_bk.MassWithUnit & "  (" & Pt3DToStr(instanceBasePoint) & ")")
+    Dim instanceGLocation As New Point3d
+    If GCenterBlockDataClass.GetGBlockData(rh_obj, o_bk, instanceGLocation) Then
+      RhinoApp.WriteLine(o_bk.Name & ": " & o_bk.MassWithUnit & "  (" & Pt3DToStr(instanceGLocation) & ")")
     Else
       RhinoApp.WriteLine(My.Resources.Gblock_Str_MissingGCenterData)
       ' Missing data ends the command here, before the definition's grouped data is read.
       Return Result.Failure
     End If
 
-    Dim defBasePoint As New Point3d(0, 0, 0)
+    Dim groupGLocation As New Point3d(0, 0, 0)
     Dim instRef As InstanceReferenceGeometry = CType(rh_obj.Geometry, InstanceReferenceGeometry)
     Dim s_GroupName As String = ""
     Dim d_GroupMass As Double = 0
-    ' Only the returned base point is printed; the group name and mass are not shown.
-    GCenterBlockDataClass.GetGblockDefinitionGroupedData(instRef, s_GroupName, d_GroupMass, defBasePoint)
-    RhinoApp.WriteLine(My.Resources.Gblock_Str_GroupGLocation & ": " & Pt3DToStr(defBasePoint))
+    ' Only the returned group centre is printed; the group name and mass are not shown.
+    GCenterBlockDataClass.GetGblockDefinitionGroupedData(instRef, s_GroupName, d_GroupMass, groupGLocation)
+    RhinoApp.WriteLine(My.Resources.Gblock_Str_GroupGLocation & ": " & Pt3DToStr(groupGLocation))
 
     Return Result.Success
 

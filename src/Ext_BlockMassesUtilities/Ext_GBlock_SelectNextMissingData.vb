@@ -48,8 +48,8 @@ Public Class Ext_GBlock_SelectNextMissingData
           ' Only visible model-space instances count as missing.
           If item.Attributes.Space = Rhino.DocObjects.ActiveSpace.ModelSpace AndAlso item.Visible Then
             Dim o_bk As GCenterBlockDataClass = Nothing
-            Dim o_basePoint As New Point3d
-            If Not GCenterBlockDataClass.GetGBlockData(item, o_bk, o_basePoint) Then
+            Dim o_GLocation As New Point3d
+            If Not GCenterBlockDataClass.GetGBlockData(item, o_bk, o_GLocation) Then
               l_Missing.Add(item)
               ' Records at most the first instance without data in each definition, so the cycle
               ' steps through definitions rather than through every instance.

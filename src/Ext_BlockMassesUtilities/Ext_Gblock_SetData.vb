@@ -54,17 +54,17 @@ Public Class Ext_GBlock_SetData
     Dim rh_obj As RhinoObject = go.Object(0).Object
 
     '--Read the existing data
-    Dim o_basePoint As New Point3d(0, 0, 0)
+    Dim o_GLocation As New Point3d(0, 0, 0)
     Dim d_mass As Double = 0
     Dim s_Name As String = ""
     Dim o_bk As New GCenterBlockDataClass
-    Dim o_instanceBasePoint As New Point3d
-    ' When stored data exists, its mass, name and base point become the defaults for the prompts
+    Dim o_instanceGLocation As New Point3d
+    ' When stored data exists, its mass, name and centre become the defaults for the prompts
     ' below.
-    Dim HasData As Boolean = GCenterBlockDataClass.GetGBlockData(rh_obj, o_bk, o_instanceBasePoint)
+    Dim HasData As Boolean = GCenterBlockDataClass.GetGBlockData(rh_obj, o_bk, o_instanceGLocation)
 
     If HasData Then
-      o_basePoint = o_instanceBasePoint
+      o_GLocation = o_instanceGLocation
       d_mass = o_bk.Mass
       s_Name = o_bk.Name
     Else
@@ -78,7 +78,7 @@ Public Class Ext_GBlock_SetData
       End Try
     End If
 
-    If Rhino.Input.RhinoGet.GetPoint(My.Resources.Gblock_Str_SelectBlockGravityCenter, True, o_basePoint) <> Commands.Result.Success Then Return Result.Failure
+    If Rhino.Input.RhinoGet.GetPoint(My.Resources.Gblock_Str_SelectBlockGravityCenter, True, o_GLocation) <> Commands.Result.Success Then Return Result.Failure
     ' Enter keeps the current mass only when data already exists (HasData is acceptNothing), so a
     ' new gravity block needs an explicit mass.
     If Rhino.Input.RhinoGet.GetNumber(My.Resources.Gblock_Str_BlockMass & " (kg)", HasData, d_mass) <> Commands.Result.Success Then Return Result.Failure
@@ -89,7 +89,7 @@ Public Class Ext_GBlock_SetData
       If Not Rhino.UI.Dialogs.ShowEditBox(My.Resources.STD_Name, My.Resources.Gblock_Str_GBlockName, s_Name, False, s_Name) Then Return Result.Failure
     End If
 
-    GCenterBlockDataClass.SetGBlockData(rh_obj, d_mass, o_basePoint, s_Name)
+    GCenterBlockDataClass.SetGBlockData(rh_obj, d_mass, o_GLocation, s_Name)
 
     Return Result.Success
 

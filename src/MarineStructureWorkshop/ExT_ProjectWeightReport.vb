@@ -686,9 +686,9 @@ Namespace MarineStructureWorkshop
       For Each ObjectData As RhinoObject In CurrentLayerObjects
         Select Case ObjectData.ObjectType
           Case ObjectType.Point
-            Dim LayerObjectCentroid = TryCast(ObjectData.Geometry, Point)
-            If LayerObjectCentroid Is Nothing Then Continue For
-            PointsInThisLayer.Add(LayerObjectCentroid)
+            Dim LayerPoint = TryCast(ObjectData.Geometry, Point)
+            If LayerPoint Is Nothing Then Continue For
+            PointsInThisLayer.Add(LayerPoint)
           Case ObjectType.Curve
             Dim TCurve = TryCast(ObjectData.Geometry, Curve)
             If TCurve Is Nothing Then Continue For

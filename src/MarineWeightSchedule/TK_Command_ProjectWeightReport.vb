@@ -106,16 +106,16 @@ Public Class TK_Command_ProjectWeightReport
         ' every data row is appended below it. Data columns are fixed: 1 quantity, 2 unit mass, 3
         ' margin, 4 mass, 5-7 centroid, 8-10 geometric inertia, 11-13 mass inertia.
         ' FillResultsRows and WriteItemToIRow rely on these indices.
-        Dim col_Points_GCHead As IRow = If(sheet_Points.GetRow(sheet_Points.LastRowNum), sheet_Points.CreateRow(sheet_Points.LastRowNum))
+        Dim row_Points_GCHead As IRow = If(sheet_Points.GetRow(sheet_Points.LastRowNum), sheet_Points.CreateRow(sheet_Points.LastRowNum))
 
         Dim sheet_Curves As ISheet = If(Workbook.GetSheet("Curves"), Workbook.CreateSheet("Curves"))
-        Dim col_Curves_GCHead As IRow = If(sheet_Curves.GetRow(sheet_Curves.LastRowNum), sheet_Curves.CreateRow(sheet_Curves.LastRowNum))
+        Dim row_Curves_GCHead As IRow = If(sheet_Curves.GetRow(sheet_Curves.LastRowNum), sheet_Curves.CreateRow(sheet_Curves.LastRowNum))
 
         Dim sheet_Surfaces As ISheet = If(Workbook.GetSheet("Surfaces"), Workbook.CreateSheet("Surfaces"))
-        Dim col_Surfaces_GCHead As IRow = If(sheet_Surfaces.GetRow(sheet_Surfaces.LastRowNum), sheet_Surfaces.CreateRow(sheet_Surfaces.LastRowNum))
+        Dim row_Surfaces_GCHead As IRow = If(sheet_Surfaces.GetRow(sheet_Surfaces.LastRowNum), sheet_Surfaces.CreateRow(sheet_Surfaces.LastRowNum))
 
         Dim sheet_Volumes As ISheet = If(Workbook.GetSheet("Volumes"), Workbook.CreateSheet("Volumes"))
-        Dim col_Volumes_GCHead As IRow = If(sheet_Volumes.GetRow(sheet_Volumes.LastRowNum), sheet_Volumes.CreateRow(sheet_Volumes.LastRowNum))
+        Dim row_Volumes_GCHead As IRow = If(sheet_Volumes.GetRow(sheet_Volumes.LastRowNum), sheet_Volumes.CreateRow(sheet_Volumes.LastRowNum))
 
         Dim sheet_Results As ISheet = If(Workbook.GetSheet("Results"), Workbook.CreateSheet("Results"))
 
@@ -124,7 +124,7 @@ Public Class TK_Command_ProjectWeightReport
         Dim RhinoLinearUnit As String = doc.GetUnitSystemName(True, False, True, True)
         ' The "{0}" marks in each header stand for the model's unit name, which is passed
         ' alongside.
-        NPOI_Tools.FillRow(col_Points_GCHead, New List(Of String)({"Item",
+        NPOI_Tools.FillRow(row_Points_GCHead, New List(Of String)({"Item",
                                                           "Qty",
                                                           "Unitary Mass (kg)",
                                                           "Margin",
@@ -139,7 +139,7 @@ Public Class TK_Command_ProjectWeightReport
                                                           "Iyy(kg.{0}²)",
                                                           "Izz (kg.{0}²)"}), RhinoLinearUnit, True)
 
-        NPOI_Tools.FillRow(col_Curves_GCHead, New List(Of String)({"Item",
+        NPOI_Tools.FillRow(row_Curves_GCHead, New List(Of String)({"Item",
                                                           "Length ({0})",
                                                           "Lineic Mass (kg.m)",
                                                           "Margin",
@@ -154,7 +154,7 @@ Public Class TK_Command_ProjectWeightReport
                                                           "Iyy(kg.{0}²)",
                                                           "Izz (kg.{0}²)"}), RhinoLinearUnit, True)
 
-        NPOI_Tools.FillRow(col_Surfaces_GCHead, New List(Of String)({"Item",
+        NPOI_Tools.FillRow(row_Surfaces_GCHead, New List(Of String)({"Item",
                                                           "Surface ({0}²)",
                                                           "Surfacic Mass (kg.m²)",
                                                           "Margin",
@@ -169,7 +169,7 @@ Public Class TK_Command_ProjectWeightReport
                                                           "Iyy(kg.{0}²)",
                                                           "Izz (kg.{0}²)"}), RhinoLinearUnit, True)
 
-        NPOI_Tools.FillRow(col_Volumes_GCHead, New List(Of String)({"Item",
+        NPOI_Tools.FillRow(row_Volumes_GCHead, New List(Of String)({"Item",
                                                           "Volume ({0}³)",
                                                           "Volumic Mass (kg.m³)",
                                                           "Margin",
@@ -266,58 +266,58 @@ Public Class TK_Command_ProjectWeightReport
         ' The totals row must be created before FillResultsRows runs: GetRangeByColumn takes
         ' LastRowNum - 1 as the last data row, so this row has to be the sheet's last one by then.
         Dim row_PointResults = sheet_Points.CreateRow(sheet_Points.LastRowNum + 1)
-        FillResultsRows(row_PointResults, col_Points_GCHead, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
+        FillResultsRows(row_PointResults, row_Points_GCHead, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
         ' Results rows 9 to 12 (Excel rows 10 to 13) hold volumes, surfaces, curves and points, in
         ' that order. The total formulas in row 15 sum B10:B14 over them.
         FillResultSheet(sheet_Results, 12, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
 
         Dim row_CurveResults = sheet_Curves.CreateRow(sheet_Curves.LastRowNum + 1)
-        FillResultsRows(row_CurveResults, col_Curves_GCHead, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
+        FillResultsRows(row_CurveResults, row_Curves_GCHead, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
         FillResultSheet(sheet_Results, 11, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
 
         Dim row_SurfaceResults = sheet_Surfaces.CreateRow(sheet_Surfaces.LastRowNum + 1)
-        FillResultsRows(row_SurfaceResults, col_Surfaces_GCHead, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
+        FillResultsRows(row_SurfaceResults, row_Surfaces_GCHead, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
         FillResultSheet(sheet_Results, 10, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
 
         Dim row_VolumeResults = sheet_Volumes.CreateRow(sheet_Volumes.LastRowNum + 1)
-        FillResultsRows(row_VolumeResults, col_Volumes_GCHead, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
+        FillResultsRows(row_VolumeResults, row_Volumes_GCHead, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
         FillResultSheet(sheet_Results, 9, ResultMass, ResultXg, ResultYg, ResultZg, ResultIxx, ResultIyy, ResultIzz)
 
         ' 10-18 TOTAL BEFORE HUYGENS
-        Dim col_Result_Total_GCHead As IRow = If(sheet_Results.GetRow(14), sheet_Results.CreateRow(14))
+        Dim row_Result_Total_GCHead As IRow = If(sheet_Results.GetRow(14), sheet_Results.CreateRow(14))
 
-        Dim Cell_Sum_Mass As ICell = If(col_Result_Total_GCHead.GetCell(1), col_Result_Total_GCHead.CreateCell(1))
+        Dim Cell_Sum_Mass As ICell = If(row_Result_Total_GCHead.GetCell(1), row_Result_Total_GCHead.CreateCell(1))
         Cell_Sum_Mass.SetCellType(CellType.Formula)
         Cell_Sum_Mass.SetCellFormula("SUM(B10:B14)")
 
-        Dim Cell_Avg_Xg As ICell = If(col_Result_Total_GCHead.GetCell(2), col_Result_Total_GCHead.CreateCell(2))
+        Dim Cell_Avg_Xg As ICell = If(row_Result_Total_GCHead.GetCell(2), row_Result_Total_GCHead.CreateCell(2))
         Cell_Avg_Xg.SetCellType(CellType.Formula)
         ' B15 is the total mass. The IF returns 0 instead of #DIV/0! when nothing has mass.
         Cell_Avg_Xg.SetCellFormula("IF($B$15=0,0,SUMPRODUCT($B10:$B14,C10:C14)/$B15)")
 
-        Dim Cell_Avg_Yg As ICell = If(col_Result_Total_GCHead.GetCell(3), col_Result_Total_GCHead.CreateCell(3))
+        Dim Cell_Avg_Yg As ICell = If(row_Result_Total_GCHead.GetCell(3), row_Result_Total_GCHead.CreateCell(3))
         Cell_Avg_Yg.SetCellType(CellType.Formula)
         Cell_Avg_Yg.SetCellFormula("IF($B$15=0,0,SUMPRODUCT($B10:$B14,D10:D14)/$B15)")
 
-        Dim Cell_Avg_Zg As ICell = If(col_Result_Total_GCHead.GetCell(4), col_Result_Total_GCHead.CreateCell(4))
+        Dim Cell_Avg_Zg As ICell = If(row_Result_Total_GCHead.GetCell(4), row_Result_Total_GCHead.CreateCell(4))
         Cell_Avg_Zg.SetCellType(CellType.Formula)
         Cell_Avg_Zg.SetCellFormula("IF($B$15=0,0,SUMPRODUCT($B10:$B14,E10:E14)/$B15)")
 
-        Dim Cell_Sum_Ixx As ICell = If(col_Result_Total_GCHead.GetCell(5), col_Result_Total_GCHead.CreateCell(5))
+        Dim Cell_Sum_Ixx As ICell = If(row_Result_Total_GCHead.GetCell(5), row_Result_Total_GCHead.CreateCell(5))
         Cell_Sum_Ixx.SetCellType(CellType.Formula)
         ' Total Ixx is the sum of each group's own Ixx plus each group mass times its squared Y
         ' and Z distance to the overall centroid in row 15. Example: two groups of 10 kg at Yg 0
         ' and 2 with equal Zg add 10·1 + 10·1 = 20.
         Cell_Sum_Ixx.SetCellFormula("SUM(F10:F14)+SUMPRODUCT($B10:$B14,($D10:$D14-$D15)^2+($E10:$E14-$E15)^2)")
 
-        Dim Cell_Sum_Iyy As ICell = If(col_Result_Total_GCHead.GetCell(6), col_Result_Total_GCHead.CreateCell(6))
+        Dim Cell_Sum_Iyy As ICell = If(row_Result_Total_GCHead.GetCell(6), row_Result_Total_GCHead.CreateCell(6))
         Cell_Sum_Iyy.SetCellType(CellType.Formula)
         Cell_Sum_Iyy.SetCellFormula("SUM(G10:G14)+SUMPRODUCT($B10:$B14,($C10:$C14-$C15)^2+($E10:$E14-$E15)^2)")
 
-        Dim Cell_Sum_Izz As ICell = If(col_Result_Total_GCHead.GetCell(7), col_Result_Total_GCHead.CreateCell(7))
+        Dim Cell_Sum_Izz As ICell = If(row_Result_Total_GCHead.GetCell(7), row_Result_Total_GCHead.CreateCell(7))
         Cell_Sum_Izz.SetCellType(CellType.Formula)
         Cell_Sum_Izz.SetCellFormula("SUM(H10:H14)+SUMPRODUCT($B10:$B14,($D10:$D14-$D15)^2+($C10:$C14-$C15)^2)")
-        col_Result_Total_GCHead = Nothing
+        row_Result_Total_GCHead = Nothing
 
         'TOTAL AFTER HUYGENS
         NPOI_Tools.SetCellFormula(sheet_Results, 19, 4, "$F$15+$B$15*(($D$15-$B21)^2+($E$15-$B22)^2)")
@@ -506,37 +506,37 @@ Public Class TK_Command_ProjectWeightReport
                                 ByRef IxxRef As String, ByRef IyyRef As String, ByRef IzzRef As String)
 
 
-        Dim cel_Volume_Row As IRow = If(sheet_Results.GetRow(RowIndex), sheet_Results.CreateRow(RowIndex))
+        Dim row_Result As IRow = If(sheet_Results.GetRow(RowIndex), sheet_Results.CreateRow(RowIndex))
 
-        Dim Cell_MassSum As ICell = If(cel_Volume_Row.GetCell(1), cel_Volume_Row.CreateCell(1))
+        Dim Cell_MassSum As ICell = If(row_Result.GetCell(1), row_Result.CreateCell(1))
         Cell_MassSum.SetCellType(CellType.Formula)
         Cell_MassSum.SetCellFormula(MassSumRef)
 
-        Dim Cell_Xg As ICell = If(cel_Volume_Row.GetCell(2), cel_Volume_Row.CreateCell(2))
+        Dim Cell_Xg As ICell = If(row_Result.GetCell(2), row_Result.CreateCell(2))
         Cell_Xg.SetCellType(CellType.Formula)
         Cell_Xg.SetCellFormula(XgRef)
 
-        Dim Cell_Yg As ICell = If(cel_Volume_Row.GetCell(3), cel_Volume_Row.CreateCell(3))
+        Dim Cell_Yg As ICell = If(row_Result.GetCell(3), row_Result.CreateCell(3))
         Cell_Yg.SetCellType(CellType.Formula)
         Cell_Yg.SetCellFormula(YgRef)
 
-        Dim Cell_Zg As ICell = If(cel_Volume_Row.GetCell(4), cel_Volume_Row.CreateCell(4))
+        Dim Cell_Zg As ICell = If(row_Result.GetCell(4), row_Result.CreateCell(4))
         Cell_Zg.SetCellType(CellType.Formula)
         Cell_Zg.SetCellFormula(ZgRef)
 
-        Dim Cell_Ixx As ICell = If(cel_Volume_Row.GetCell(5), cel_Volume_Row.CreateCell(5))
+        Dim Cell_Ixx As ICell = If(row_Result.GetCell(5), row_Result.CreateCell(5))
         Cell_Ixx.SetCellType(CellType.Formula)
         Cell_Ixx.SetCellFormula(IxxRef)
 
-        Dim Cell_Iyy As ICell = If(cel_Volume_Row.GetCell(6), cel_Volume_Row.CreateCell(6))
+        Dim Cell_Iyy As ICell = If(row_Result.GetCell(6), row_Result.CreateCell(6))
         Cell_Iyy.SetCellType(CellType.Formula)
         Cell_Iyy.SetCellFormula(IyyRef)
 
-        Dim Cell_Izz As ICell = If(cel_Volume_Row.GetCell(7), cel_Volume_Row.CreateCell(7))
+        Dim Cell_Izz As ICell = If(row_Result.GetCell(7), row_Result.CreateCell(7))
         Cell_Izz.SetCellType(CellType.Formula)
         Cell_Izz.SetCellFormula(IzzRef)
 
-        cel_Volume_Row = Nothing
+        row_Result = Nothing
     End Sub
 
     ''' <summary>
